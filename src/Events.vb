@@ -420,20 +420,20 @@ NoList:
                             CField(lAmp) = CDbl(CField(lAmp)) + lARef
                             If gl_ChannelL = 0 Then
                                 If CDbl(CField(lAmp)) > gfreqParL(CInt(RefCField(lAmp)) - 1).sMCL Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds MCL = " & TStr(gfreqParL(lElecRefIFC - 1).sMCL) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds MCL = " & TStr(gfreqParL(CInt(RefCField(lAmp)) - 1).sMCL) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                                 If CDbl(CField(lAmp)) < gfreqParL(CInt(RefCField(lAmp)) - 1).sTHR Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds THR = " & TStr(gfreqParL(lElecRefIFC - 1).sTHR) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds THR = " & TStr(gfreqParL(CInt(RefCField(lAmp)) - 1).sTHR) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                             Else
                                 If CDbl(CField(lAmp)) > gfreqParR(CInt(RefCField(lAmp)) - 1).sMCL Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds MCL = " & TStr(gfreqParL(lElecRefIFC - 1).sMCL) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds MCL = " & TStr(gfreqParR(CInt(RefCField(lAmp)) - 1).sMCL) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                                 If CDbl(CField(lAmp)) < gfreqParR(CInt(RefCField(lAmp)) - 1).sTHR Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds THR = " & TStr(gfreqParL(lElecRefIFC - 1).sTHR) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds THR = " & TStr(gfreqParR(CInt(RefCField(lAmp)) - 1).sTHR) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                             End If
@@ -484,20 +484,20 @@ NoRove:
                             CField(lAmp) = CDbl(CField(lAmp)) + lATarget - lARef
                             If gl_ChannelL = 0 Then
                                 If CDbl(CField(lAmp)) > gfreqParL(CInt(RefCField(lAmp)) - 1).sMCL Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds MCL = " & TStr(gfreqParL(lElecRefIFC - 1).sMCL) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds MCL = " & TStr(gfreqParL(CInt(RefCField(lAmp)) - 1).sMCL) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                                 If CDbl(CField(lAmp)) < gfreqParL(CInt(RefCField(lAmp)) - 1).sTHR Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds THR = " & TStr(gfreqParL(lElecRefIFC - 1).sTHR) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Left exceeds THR = " & TStr(gfreqParL(CInt(RefCField(lAmp)) - 1).sTHR) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                             Else
                                 If CDbl(CField(lAmp)) > gfreqParR(CInt(RefCField(lAmp)) - 1).sMCL Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds MCL = " & TStr(gfreqParL(lElecRefIFC - 1).sMCL) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds MCL = " & TStr(gfreqParR(CInt(RefCField(lAmp)) - 1).sMCL) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                                 If CDbl(CField(lAmp)) < gfreqParR(CInt(RefCField(lAmp)) - 1).sTHR Then
-                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds THR = " & TStr(gfreqParL(lElecRefIFC - 1).sTHR) & vbNewLine
+                                    szResult = szResult & "Row #" & .ItemIndex & " error: Amplitude Right exceeds THR = " & TStr(gfreqParR(CInt(RefCField(lAmp)) - 1).sTHR) & vbNewLine
                                     GoTo ErrorHandler
                                 End If
                             End If
@@ -598,7 +598,7 @@ Err:
         With FWintern.ItemList
             ' Each row is played through OnStimulateSelected. The loop stops at the first error
             ' text, or when the cancel flag is set after DoEvents.
-            For i = 1 To .ItemCount
+            For i = 0 To .ItemCount - 1
                 .ItemIndex = i
                 szRet = OnStimulateSelected(i, lTO, szLeft, szRight)
                 If Len(szRet) > 0 Then GoTo Exit_Renamed
@@ -1042,8 +1042,8 @@ Exit_Renamed:
                         End If
                     Next lAmp
                     ' randomly select the interval of the target stimulus
-                    lC2 = 2 * Rnd()
-                    ' lC2 places the target: for 0 it plays as C, otherwise as B. Interval A
+                    lC2 = Int(2 * Rnd())
+                    ' lC2 places the target: for 0 it plays as C, for 1 as B. Interval A
                     ' always plays the reference from stWhichIsFirst. lC1, the limit passed to
                     ' WaitForReady, is stimulus length plus offset over 1000, times ten; 300 with
                     ' offset 0 gives 3000.
