@@ -1,0 +1,57 @@
+Option Explicit On
+
+Imports ExpSuite.My.MyProject
+
+Public Class ExperimentTests
+
+    Private Sub CreateList(ByVal szNRef As String)
+        StartProgram()
+        SetVariables("0", "0", szNRef, "0", "-20", "0")
+        Forms.frmMain.cmdCreateItemList.PerformClick()
+        Forms.frmMain.cmdConnect.PerformClick()
+    End Sub
+
+    ' Start Experiment with the subject's scripted answers.
+    Private Sub RunExperiment(ByVal ParamArray szScript() As String)
+        For Each szAnswer As String In szScript
+            szAnswers.Enqueue(szAnswer)
+        Next
+        Forms.frmMain.cmdStartExperiment.PerformClick()
+    End Sub
+
+    ' As a subject would, by key and by button: the fast start moves the target 2 steps a correct
+    ' answer until the first wrong one; then a wrong answer is a turnaround down and a step back,
+    ' two correct answers a step up, the second of them after a wrong answer a turnaround up.
+    ' Ave and StDev take the turnarounds after the first four, relative to El Ref.
+    <Fact> Public Sub WholeItemWithScriptedAnswers()
+        CreateList("6")
+        RunExperiment("start", "right", "right button", "wrong", "right", "right", "wrong button", "right", "right button", "wrong", "right", "right")
+        Assert.Empty(szMessages)
+        Assert.Equal("Experiment finished.", Forms.frmMain.lblStatus.Text)
+        Assert.Equal("110 114 118 116 116 118 116 116 118 116 116 ", FWintern.ItemList.Item(0, "Exp Vec"))
+        Assert.Equal("B(3)=118 T(5)=116 B(6)=118 T(8)=116 B(9)=118 T(11)=116 ", FWintern.ItemList.Item(0, "Turnarounds"))
+        Assert.Equal("11", FWintern.ItemList.Item(0, "N Trials"))
+        Assert.Equal("-13", FWintern.ItemList.Item(0, "Ave"))
+        Assert.Equal("1.4", FWintern.ItemList.Item(0, "StDev"))
+        Dim szLog() As String = DeviceLog()
+        Assert.Equal(33, szLog.Length)
+        Assert.StartsWith("stim_01.105_07.135_02.110_08.140_03.115_09.145_04.120_10.150_05.125_11.155_06.130_12.160_len0300_00" & vbTab & "stim_silence_len0300_01", szLog(0))
+        Assert.Contains("_06.110_", szLog(1) & szLog(2))
+        Assert.False(Forms.frmExp.Visible)
+    End Sub
+
+    ' An item whose level fails its check is skipped with empty results, and the next item waits
+    ' for its start; Escape and Cancel end the experiment.
+    <Fact> Public Sub SkippedItemAndCancel()
+        CreateList("6;7")
+        gfreqParL(5).sMCL = 150
+        RunExperiment("start", "start", "escape")
+        RunExperiment("start", "cancel")
+        Assert.Equal(New String() {"Experiment cancelled.", "Experiment cancelled."}, szMessages)
+        Assert.Equal("", FWintern.ItemList.Item(0, "Ave"))
+        Assert.Equal("", FWintern.ItemList.Item(0, "N Trials"))
+        Assert.Equal(3, DeviceLog().Length)
+        Assert.Contains("_07.135_", DeviceLog()(0))
+    End Sub
+
+End Class
