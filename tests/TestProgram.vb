@@ -76,6 +76,8 @@ Module TestProgram
                 frm.Close()
             End If
         Next
+        ' one answer at a time: the last one is taken before the next is given
+        If GetType(frmExp).GetField("lResponse", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Forms.frmExp) <> -1 Then Exit Sub
         If szAnswers.Count > 0 Then
             Answer()
         ElseIf Forms.frmMain.lblStatus.Text.StartsWith("Waiting for subject") Then
