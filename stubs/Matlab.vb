@@ -1,8 +1,8 @@
-Option Explicit On
-
 ' Stand-in for MATLAB's automation object ("Matlab.Application"), a host program that is not on
 ' these machines. It keeps the commands of the current stimulus, writes them one a line to the
 ' file that FW_SaveStimulus names and returns them for FW_ShowStimulus.
+Option Explicit On
+
 Namespace Stubs
 
     <Runtime.InteropServices.ProgId("Matlab.Application")>

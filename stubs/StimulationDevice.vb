@@ -1,8 +1,8 @@
-Option Explicit On
-
 ' Stand-in for the implant's stimulation device, which is not on these machines. It loads the
 ' stimulus files of the left and the right output and, when started, appends a line to
 ' device.log in their folder: the time, the left file and the right file. It is ready at once.
+Option Explicit On
+
 Namespace Stubs
 
     Public Class StimulationDevice

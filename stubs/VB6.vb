@@ -1,7 +1,7 @@
-Option Explicit On
-
 ' Stand-in for the VB6 compatibility library (Microsoft.VisualBasic.Compatibility), which is not
 ' on these machines: Format only.
+Option Explicit On
+
 Namespace Microsoft.VisualBasic.Compatibility.VB6
 
     Public Module FormatSupport
