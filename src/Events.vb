@@ -719,7 +719,7 @@ Exit_Renamed:
                     lNewRef = refarray(0)
                     lIFC_Index = lNewRef
                 End If
-                If glExpType = 0 Or glExpType = 1 Then
+                If glExpType = 0 Or glExpType = 1 Or glExpType = 2 Then
                     ' initialize adaptation variables
                     If lDirection = 0 Then
                         ' adaptation from lower to higher
@@ -735,9 +735,6 @@ Exit_Renamed:
                         If lRefAmp0 < 0 Then lRefAmp0 = -lRefAmp0
                     End If
 
-                    ' A Target - amplitude of the target electrode
-                    lTargetAmp0 = .Item(.ItemIndex, "A Target")
-                    lRefAmp0 = .Item(.ItemIndex, "A Ref")
                     If lDirection = 0 Then
                         lElectrodeIFC = -3
                     End If

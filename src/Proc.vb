@@ -11,9 +11,9 @@ Module Proc
 
     Private ReadOnly swTimer As Stopwatch = Stopwatch.StartNew()
 
-    ' The number as text without the blank that Str puts before it, e.g. "5.5".
+    ' The number as text with a point for the decimals, e.g. "5.5" or "0.7".
     Public Function TStr(ByVal value As Object) As String
-        TStr = LTrim(Str(value))
+        TStr = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ' UBound, or -1 for an array that is Nothing or empty.

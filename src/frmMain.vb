@@ -105,6 +105,7 @@ Public Class frmMain
 
     Private Sub cmdStimulateSelected_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdStimulateSelected.Click
         Dim lTO As Integer
+        If NoItems() Then Exit Sub
         gblnCancel = False
         FWintern.ItemList.ItemIndex = SelectedRow()
         ExpSuite.Events.OnStimulateSelected(FWintern.ItemList.ItemIndex, lTO, "", "")
@@ -124,6 +125,7 @@ Public Class frmMain
         Dim rcArea As Rectangle = Screen.PrimaryScreen.WorkingArea
         Dim rectPos As Proc.RECT
         Dim szRet As String
+        If NoItems() Then Exit Sub
         gblnCancel = False
         FWintern.ItemList.ItemIndex = SelectedRow()
         rectPos.Left = rcArea.Left
@@ -135,6 +137,12 @@ Public Class frmMain
         If Len(szRet) Then MsgBox(szRet, MsgBoxStyle.Exclamation, "Start Experiment")
         frmExp.Hide()
     End Sub
+
+    ' The experiment's handlers read the current item, so they are called only when there is one.
+    Private Function NoItems() As Boolean
+        If FWintern.ItemList.ItemCount = 0 Then SetStatus("No items: create the item list first.")
+        Return FWintern.ItemList.ItemCount = 0
+    End Function
 
     Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdCancel.Click
         gblnCancel = True

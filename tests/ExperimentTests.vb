@@ -54,4 +54,49 @@ Public Class ExperimentTests
         Assert.Contains("_07.135_", DeviceLog()(0))
     End Sub
 
+    ' Frequency discrimination: the first target electrode is N Ref - 3 for Direction 0, A Target
+    ' plays on the reference and the target electrode, and the target moves one electrode a step.
+    <Fact> Public Sub FrequencyDiscriminationMovesTheTargetElectrode()
+        StartProgram()
+        glExpType = 2
+        INISettings.gconstExp(1).varValue = "1"
+        INISettings.gconstExp(3).varValue = "1 2 3 4 5 6 7 8 9 10 11 12"
+        SetVariables("0", "0", "6", "0", "10", "0")
+        Forms.frmMain.cmdCreateItemList.PerformClick()
+        Forms.frmMain.cmdConnect.PerformClick()
+        RunExperiment("start", "right", "right", "right", "right", "wrong", "right", "right", "wrong", "right", "right", "wrong", "right", "right")
+        Dim szLog() As String = DeviceLog()
+        Assert.StartsWith("stim_01.105_02.110_03.115_04.120_05.125_06.120_07.135_", szLog(0))
+        Assert.Contains("_03.105_04.120_05.125_06.130_", szLog(1) & szLog(2))
+        Assert.Equal("3 3 4 4 5 4 4 5 4 4 5 4 4 ", FWintern.ItemList.Item(0, "Exp Vec"))
+        Assert.Equal("13", FWintern.ItemList.Item(0, "N Trials"))
+        Assert.Equal("-1.5", FWintern.ItemList.Item(0, "Ave"))
+        Assert.Equal("0.7", FWintern.ItemList.Item(0, "StDev"))
+    End Sub
+
+    ' Direction 0 plays the reference A Ref below the file's level, as Ave is taken.
+    <Fact> Public Sub DirectionSignOfARef()
+        StartProgram()
+        glExpType = 1
+        INISettings.gconstExp(1).varValue = "3"
+        SetVariables("1", "0", "8 9", "5", "-20", "0")
+        Forms.frmMain.cmdCreateItemList.PerformClick()
+        Forms.frmMain.cmdConnect.PerformClick()
+        RunExperiment("start", "right", "right", "wrong", "right", "right", "wrong", "right", "right", "wrong", "right", "right")
+        Assert.Contains("_08.135_03.115_09.140_", DeviceLog()(0))
+        Assert.Equal("120 126 132 129 129 132 129 129 132 129 129 ", FWintern.ItemList.Item(0, "Exp Vec"))
+        Assert.Equal("-4.5", FWintern.ItemList.Item(0, "Ave"))
+    End Sub
+
+    ' Stimulate Selected and Start Experiment on an empty item list only say so.
+    <Fact> Public Sub ButtonsOnAnEmptyList()
+        StartProgram()
+        Forms.frmMain.cmdStimulateSelected.PerformClick()
+        Assert.Equal("No items: create the item list first.", Forms.frmMain.lblStatus.Text)
+        Forms.frmMain.SetStatus("")
+        Forms.frmMain.cmdStartExperiment.PerformClick()
+        Assert.Equal("No items: create the item list first.", Forms.frmMain.lblStatus.Text)
+        Assert.False(Forms.frmExp.Visible)
+    End Sub
+
 End Class
