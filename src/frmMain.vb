@@ -140,8 +140,8 @@ Public Class frmMain
 
     ' The experiment's handlers read the current item, so they are called only when there is one.
     Private Function NoItems() As Boolean
-        If FWintern.ItemList.ItemCount = 0 Then SetStatus("No items: create the item list first.")
-        Return FWintern.ItemList.ItemCount = 0
+        NoItems = FWintern.ItemList.ItemCount = 0
+        If NoItems Then SetStatus("No items: create the item list first.")
     End Function
 
     Private Sub cmdCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdCancel.Click

@@ -6,7 +6,12 @@ Public Class ExperimentTests
 
     Private Sub CreateList(ByVal szNRef As String)
         StartProgram()
-        SetVariables("0", "0", szNRef, "0", "-20", "0")
+        ConnectList("0", "0", szNRef, "0", "-20", "0")
+    End Sub
+
+    ' Sets the variables, then Create Item List and Connect.
+    Private Sub ConnectList(ByVal ParamArray szValues() As String)
+        SetVariables(szValues)
         Forms.frmMain.cmdCreateItemList.PerformClick()
         Forms.frmMain.cmdConnect.PerformClick()
     End Sub
@@ -61,9 +66,7 @@ Public Class ExperimentTests
         glExpType = 2
         INISettings.gconstExp(1).varValue = "1"
         INISettings.gconstExp(3).varValue = "1 2 3 4 5 6 7 8 9 10 11 12"
-        SetVariables("0", "0", "6", "0", "10", "0")
-        Forms.frmMain.cmdCreateItemList.PerformClick()
-        Forms.frmMain.cmdConnect.PerformClick()
+        ConnectList("0", "0", "6", "0", "10", "0")
         RunExperiment("start", "right", "right", "right", "right", "wrong", "right", "right", "wrong", "right", "right", "wrong", "right", "right")
         Dim szLog() As String = DeviceLog()
         Assert.StartsWith("stim_01.105_02.110_03.115_04.120_05.125_06.120_07.135_", szLog(0))
@@ -79,9 +82,7 @@ Public Class ExperimentTests
         StartProgram()
         glExpType = 1
         INISettings.gconstExp(1).varValue = "3"
-        SetVariables("1", "0", "8 9", "5", "-20", "0")
-        Forms.frmMain.cmdCreateItemList.PerformClick()
-        Forms.frmMain.cmdConnect.PerformClick()
+        ConnectList("1", "0", "8 9", "5", "-20", "0")
         RunExperiment("start", "right", "right", "wrong", "right", "right", "wrong", "right", "right", "wrong", "right", "right")
         Assert.Contains("_08.135_03.115_09.140_", DeviceLog()(0))
         Assert.Equal("120 126 132 129 129 132 129 129 132 129 129 ", FWintern.ItemList.Item(0, "Exp Vec"))
