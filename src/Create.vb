@@ -21,7 +21,7 @@ Module Create
 			szErrorMessage = STIM.NewStimulus(gstLeft)
 			If Len(szErrorMessage) <> 0 Then GoTo SubError
 			' Converts ms to time-base units, e.g. 300 ms * 1000 / sTimeBase 10 = 30000.
-			szErrorMessage = STIM.MatlabStimulus("FW_AppendBreak", New Object() {glStimLength * 1000 / gstLeft.sTimeBase})
+			szErrorMessage = STIM.MatlabStimulus("FW_AppendBreak", New Object() {lstimlength * 1000 / gstLeft.sTimeBase})
 			If Len(szErrorMessage) <> 0 Then GoTo SubError
 			szErrorMessage = STIM.AssembleStimulus(gblnShowStimulus)
 			If Len(szErrorMessage) <> 0 Then GoTo SubError
@@ -35,7 +35,7 @@ Module Create
 			gstRight.szStimFile = szStimName
 			szErrorMessage = STIM.NewStimulus(gstRight)
 			If Len(szErrorMessage) <> 0 Then GoTo SubError
-			szErrorMessage = STIM.MatlabStimulus("FW_AppendBreak", New Object() {glStimLength * 1000 / gstRight.sTimeBase})
+			szErrorMessage = STIM.MatlabStimulus("FW_AppendBreak", New Object() {lstimlength * 1000 / gstRight.sTimeBase})
 			If Len(szErrorMessage) <> 0 Then GoTo SubError
 			szErrorMessage = STIM.AssembleStimulus(gblnShowStimulus)
 			If Len(szErrorMessage) <> 0 Then GoTo SubError

@@ -328,6 +328,8 @@ Module Events
             Exit Function
         End If
 NoList:
+        ' Without an amplitude file the rows just made have no Amps, so they are dropped.
+        If Len(szErr) = 0 Then FWintern.ItemList.Clear()
         If Len(szErr) = 0 Then szErr = CStr(lRet)
         MsgBox(szErr, MsgBoxStyle.Critical, "Create Item List")
         If lRet = 0 Then lRet = 1
@@ -359,6 +361,7 @@ NoList:
         Dim szAmpstring As String ' string with amplitudes
         szResult = ""
         Dim refarray() As String
+        Dim szRefFileName As String
         Dim szFileName As String
 
         OnStimulateSelected = ""
@@ -443,10 +446,11 @@ NoList:
             Next lAmp
 NoRove:
             szResult = CreateSilence(glStimLength)
-            ' szResult holds the reference stimulus file name until the load below replaces it
-            ' with the load result.
-            szResult = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
-            szResult = CreateMultStimulus(RefCField, lChannel, CField, szResult)
+            ' Each stimulus is loaded by its file name; a creation result other than that name is
+            ' the error, and nothing is played. szResult is emptied for the target's level checks.
+            szRefFileName = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
+            szResult = CreateMultStimulus(RefCField, lChannel, CField, szRefFileName)
+            If szResult <> szRefFileName Then GoTo ErrorHandler Else szResult = ""
 
             ' second stimulus: target amplitude instead of reference amplitude
             For lAmp = 0 To UBound(CField)
@@ -506,16 +510,17 @@ NoRove:
                 End If
             Next lAmp
             szFileName = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
-            szFileName = CreateMultStimulus(RefCField, lChannel, CField, szFileName)
+            szResult = CreateMultStimulus(RefCField, lChannel, CField, szFileName)
+            If szResult <> szFileName Then GoTo ErrorHandler
 
             ' lTO is stimulus length plus offset divided by 1000, stored in an Integer and so
             ' rounded. WaitForReady gets twice that as its limit: 300 with offset 0 gives 600.
             lTO = (((glStimLength * 1000) + glOffsetL) / 1000) ' stimulus length in seconds
             If lChannel = 0 Then
-                szResult = LoadStimulationFile(szResult, "stim_silence_len0300_01")
+                szResult = LoadStimulationFile(szRefFileName, "stim_silence_len0300_01")
             End If
             If lChannel = 1 Then
-                szResult = LoadStimulationFile("stim_silence_len0300_00", szResult)
+                szResult = LoadStimulationFile("stim_silence_len0300_00", szRefFileName)
             End If
             If Len(szResult) Then GoTo ErrorHandler
             frmMain.SetOutputStatus(0, 3)
@@ -766,6 +771,7 @@ Exit_Renamed:
                 ' reference electrodes themselves; only lCY_Temp adapts for these types.
                 If glExpType = 0 Or glExpType = 1 Then lElectrodeIFC = 0
                 lCY_Temp = 0
+                lOK = 0
                 lOK_Counter = 0
                 szResult_Turnarounds = ""
                 szResult_Adapt = ""
@@ -1067,6 +1073,7 @@ Exit_Renamed:
                     szResult = StartStimulation()
                     If Len(szResult) Then GoTo Exit_Error
                     szResult = WaitForReady(lC1)
+                    If Len(szResult) Then GoTo Exit_Error
                     If glPostStimVisu < glInterStimBreak Then
                         If WaitHP(t0, glPostStimVisu) Then GoTo Canceled
                         frmExp.ShowStimScreen(256)
@@ -1106,6 +1113,7 @@ Exit_Renamed:
                     szResult = StartStimulation()
                     If Len(szResult) Then GoTo Exit_Error
                     szResult = WaitForReady(lC1)
+                    If Len(szResult) Then GoTo Exit_Error
                     If WaitHP(t0, glPostStimVisu) Then GoTo Canceled
                     ' play third stimulus
                     If glPostStimVisu < glInterStimBreak Then
@@ -1141,6 +1149,7 @@ Exit_Renamed:
                     If WaitHP(t0, glPreStimVisu) Then GoTo Canceled
                     frmMain.SetStatus("Starting stimulation C")
                     szResult = StartStimulation()
+                    If Len(szResult) Then GoTo Exit_Error
                     szResult = WaitForReady(lC1)
                     If Len(szResult) Then GoTo Exit_Error
                     If WaitHP(t0, glPostStimVisu) Then GoTo Canceled
@@ -1554,7 +1563,7 @@ Exit_Error: 'exit if error occured
 
         For lRowTyp = 0 To FWintern.ItemList.ItemCount - 1
             ' Every item needs a channel. An empty one stops reading at that item, and items
-            ' before it stay filled.
+            ' before it stay filled; the others are dropped.
             If FWintern.ItemList.Item(lRowTyp, "Channel") = "" Then
                 szRet = "No valid channel (Index " & TStr(lRowTyp + 1) & ")"
                 GoTo ErrorHandler
@@ -1608,8 +1617,9 @@ Exit_Error: 'exit if error occured
         Exit Sub
 
 
-        ' exit in case of problems during reading
+        ' exit in case of problems during reading; items without amplitudes are dropped
 ErrorHandler:
+        FWintern.ItemList.ItemCount = lRowTyp
         If Len(szRet) = 0 Then szRet = CStr(lTemp2)
         MsgBox(szRet, MsgBoxStyle.Critical, "Read Amplitudes")
     End Sub

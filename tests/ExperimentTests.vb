@@ -89,6 +89,25 @@ Public Class ExperimentTests
         Assert.Equal("-4.5", FWintern.ItemList.Item(0, "Ave"))
     End Sub
 
+    ' An item's roving offset stays with it: the next item, with roving 0, plays the file's
+    ' levels (the first, roving by up to 1000000, is skipped at its level check).
+    <Fact> Public Sub RovingStaysWithItsItem()
+        StartProgram()
+        ConnectList("0", "0", "6", "0", "-20", "1000000;0")
+        RunExperiment("start", "start", "escape")
+        Assert.Equal(3, DeviceLog().Length)
+        Assert.StartsWith("stim_01.105_07.135_02.110_08.140_03.115_09.145_04.120_10.150_05.125_11.155_06.130_12.160_len0300_00", DeviceLog()(0))
+    End Sub
+
+    ' The outputs disconnected before interval C end the experiment with that error.
+    <Fact> Public Sub DisconnectBeforeTheThirdInterval()
+        CreateList("6")
+        AddHandler Forms.frmMain.lblStatus.TextChanged, Sub() If Forms.frmMain.lblStatus.Text = "Starting stimulation C" Then Output.Disconnect()
+        RunExperiment("start")
+        Assert.Equal("Experiment Error: The outputs are not connected.", szMessages.Single())
+        Assert.Equal(2, DeviceLog().Length)
+    End Sub
+
     ' Stimulate Selected and Start Experiment on an empty item list only say so.
     <Fact> Public Sub ButtonsOnAnEmptyList()
         StartProgram()

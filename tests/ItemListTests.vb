@@ -61,8 +61,10 @@ Public Class ItemListTests
         ExpSuite.Events.OnCreateItemList()
         File.Delete(szAmpFile)
         ExpSuite.Events.OnCreateItemList()
+        Assert.Equal(0, FWintern.ItemList.ItemCount)
         szAmpFile = ""
         ExpSuite.Events.OnCreateItemList()
+        Assert.Equal(0, FWintern.ItemList.ItemCount)
         SetVariables("0", "0", "", "0", "10", "0")
         ExpSuite.Events.OnCreateItemList()
         Assert.Equal(7, szMessages.Count)
@@ -75,7 +77,8 @@ Public Class ItemListTests
         Assert.Equal("No reference electrode(s) specified.", szMessages(6))
     End Sub
 
-    ' An item without a channel stops reading there; the items before it stay filled.
+    ' An item without a channel stops reading there; the items before it stay filled, the others
+    ' are dropped.
     <Fact> Public Sub EmptyChannelStopsReading()
         StartProgram()
         SetVariables("0", "0", "6;7", "0", "10", "0")
@@ -85,7 +88,7 @@ Public Class ItemListTests
         FWintern.ItemList.Item(1, "Amps") = ""
         ExpSuite.Events.ReadAmplitudes()
         Assert.Equal("No valid channel (Index 2)", szMessages.Single())
-        Assert.Equal(New String() {"105 135 110 140 115 145 120 150 125 155 130 160", ""}, Column("Amps"))
+        Assert.Equal(New String() {"105 135 110 140 115 145 120 150 125 155 130 160"}, Column("Amps"))
     End Sub
 
 End Class

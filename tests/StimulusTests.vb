@@ -82,9 +82,21 @@ Public Class StimulusTests
         gfreqParR(4).sMCL = 120
         ExpSuite.Events.OnStimulateSelected(1, 0, "", "")
         Assert.Equal(3, szMessages.Count)
-        Assert.EndsWith("Row #0 error: Amplitude Left exceeds MCL = 200" & vbNewLine, szMessages(0))
-        Assert.EndsWith("Row #1 error: Amplitude Left exceeds MCL = 190" & vbNewLine, szMessages(1))
+        Assert.Equal("Row #0 error: Amplitude Left exceeds MCL = 200" & vbNewLine, szMessages(0))
+        Assert.Equal("Row #1 error: Amplitude Left exceeds MCL = 190" & vbNewLine, szMessages(1))
         Assert.Equal("Row #1 error: Amplitude Right exceeds MCL = 120" & vbNewLine, szMessages(2))
+        Assert.Empty(DeviceLog())
+    End Sub
+
+    ' A target that can't be made stops the row with the maker's error before anything plays.
+    <Fact> Public Sub StimulusThatCannotBeMadePlaysNothing()
+        Dim szTarget As String = StimFile(Replace(REF6, "06.130", "06.110"))
+        CreateList("0", "0", "6", "0", "-20", "0")
+        Forms.frmMain.cmdConnect.PerformClick()
+        Directory.CreateDirectory(szTarget)
+        Forms.frmMain.cmdStimulateSelected.PerformClick()
+        Directory.Delete(szTarget)
+        Assert.StartsWith("CreateStimulus: ??? ", szMessages(1))
         Assert.Empty(DeviceLog())
     End Sub
 
