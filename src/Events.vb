@@ -517,10 +517,10 @@ NoRove:
             ' rounded. WaitForReady gets twice that as its limit: 300 with offset 0 gives 600.
             lTO = (((glStimLength * 1000) + glOffsetL) / 1000) ' stimulus length in seconds
             If lChannel = 0 Then
-                szResult = LoadStimulationFile(szRefFileName, "stim_silence_len0300_01")
+                szResult = LoadStimulationFile(szRefFileName, SILENCERIGHT)
             End If
             If lChannel = 1 Then
-                szResult = LoadStimulationFile("stim_silence_len0300_00", szRefFileName)
+                szResult = LoadStimulationFile(SILENCELEFT, szRefFileName)
             End If
             If Len(szResult) Then GoTo ErrorHandler
             frmMain.SetOutputStatus(0, 3)
@@ -540,10 +540,10 @@ NoRove:
                 WaitHP(t0, 0)
                 ' second stimulus
                 If lChannel = 0 Then
-                    szResult = LoadStimulationFile(szFileName, "stim_silence_len0300_01")
+                    szResult = LoadStimulationFile(szFileName, SILENCERIGHT)
                 End If
                 If lChannel = 1 Then
-                    szResult = LoadStimulationFile("stim_silence_len0300_00", szFileName)
+                    szResult = LoadStimulationFile(SILENCELEFT, szFileName)
                 End If
                 If Len(szResult) Then GoTo ErrorHandler
                 frmMain.SetOutputStatus(0, 3)
@@ -1056,10 +1056,10 @@ Exit_Renamed:
                     ' The stimulus file goes in the argument of the selected channel and the
                     ' silence file in the other, so only the chosen side is stimulated.
                     If lChannel = 0 Then
-                        szResult = LoadStimulationFile(stWhichIsFirst, "stim_silence_len0300_01")
+                        szResult = LoadStimulationFile(stWhichIsFirst, SILENCERIGHT)
                     End If
                     If lChannel = 1 Then
-                        szResult = LoadStimulationFile("stim_silence_len0300_00", stWhichIsFirst)
+                        szResult = LoadStimulationFile(SILENCELEFT, stWhichIsFirst)
                     End If
 
                     If Len(szResult) Then GoTo Exit_Error
@@ -1082,18 +1082,18 @@ Exit_Renamed:
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus B")
                         If lChannel = 0 Then
-                            szResult = LoadStimulationFile(stmstim, "stim_silence_len0300_01")
+                            szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
                         End If
                         If lChannel = 1 Then
-                            szResult = LoadStimulationFile("stim_silence_len0300_00", stmstim)
+                            szResult = LoadStimulationFile(SILENCELEFT, stmstim)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus B ***")
                         If lChannel = 0 Then
-                            szResult = LoadStimulationFile(stmstim4, "stim_silence_len0300_01")
+                            szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
                         End If
                         If lChannel = 1 Then
-                            szResult = LoadStimulationFile("stim_silence_len0300_00", stmstim4)
+                            szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
                         End If
                     End If
                     If Len(szResult) Then GoTo Exit_Error
@@ -1123,18 +1123,18 @@ Exit_Renamed:
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus C ***")
                         If lChannel = 0 Then
-                            szResult = LoadStimulationFile(stmstim4, "stim_silence_len0300_01")
+                            szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
                         End If
                         If lChannel = 1 Then
-                            szResult = LoadStimulationFile("stim_silence_len0300_00", stmstim4)
+                            szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus C")
                         If lChannel = 0 Then
-                            szResult = LoadStimulationFile(stmstim, "stim_silence_len0300_01")
+                            szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
                         End If
                         If lChannel = 1 Then
-                            szResult = LoadStimulationFile("stim_silence_len0300_00", stmstim)
+                            szResult = LoadStimulationFile(SILENCELEFT, stmstim)
                         End If
                     End If
                     If Len(szResult) Then GoTo Exit_Error
