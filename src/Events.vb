@@ -516,15 +516,15 @@ NoRove:
             ' lTO is stimulus length plus offset divided by 1000, stored in an Integer and so
             ' rounded. WaitForReady gets twice that as its limit: 300 with offset 0 gives 600.
             lTO = (((glStimLength * 1000) + glOffsetL) / 1000) ' stimulus length in seconds
-            If lChannel = 0 Then
+            If lChannel = LEFT_CHANNEL Then
                 szResult = LoadStimulationFile(szRefFileName, SILENCERIGHT)
             End If
-            If lChannel = 1 Then
+            If lChannel = RIGHT_CHANNEL Then
                 szResult = LoadStimulationFile(SILENCELEFT, szRefFileName)
             End If
             If Len(szResult) Then GoTo ErrorHandler
-            frmMain.SetOutputStatus(0, 3)
-            frmMain.SetOutputStatus(1, 3)
+            frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+            frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
             ' A True return from WaitHP jumps to Canceled. Canceled reports the cancellation but
             ' returns an empty string, so OnStimulateAll relies on gblnCancel to stop.
             If WaitHP(t0, glPreStimBreak) Then GoTo Canceled
@@ -539,15 +539,15 @@ NoRove:
                 If Len(szResult) Then GoTo ErrorHandler
                 WaitHP(t0, 0)
                 ' second stimulus
-                If lChannel = 0 Then
+                If lChannel = LEFT_CHANNEL Then
                     szResult = LoadStimulationFile(szFileName, SILENCERIGHT)
                 End If
-                If lChannel = 1 Then
+                If lChannel = RIGHT_CHANNEL Then
                     szResult = LoadStimulationFile(SILENCELEFT, szFileName)
                 End If
                 If Len(szResult) Then GoTo ErrorHandler
-                frmMain.SetOutputStatus(0, 3)
-                frmMain.SetOutputStatus(1, 3)
+                frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+                frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                 ' Before the second stimulus the post-stimulus, inter-stimulus and pre-stimulus
                 ' times are waited in one step.
                 If WaitHP(t0, glPostStimVisu + glInterStimBreak + glPreStimVisu) Then GoTo Canceled
@@ -613,8 +613,8 @@ Err:
                     GoTo Exit_Renamed
                 End If
                 frmMain.SetProgressbar((i / (.ItemCount - 1)) * 100)
-                frmMain.SetOutputStatus(0, 3)
-                frmMain.SetOutputStatus(1, 3)
+                frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+                frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                 WaitHP(t0, 0)
                 If WaitHP(t0, glInterStimBreak) Then GoTo Exit_Renamed
             Next i
@@ -806,7 +806,7 @@ Exit_Renamed:
                                     CField(lAmp) = CDbl(CField(lAmp)) + lTargetAmp0
                                 End If
                             End If
-                            If lChannel = 0 Then
+                            If lChannel = LEFT_CHANNEL Then
                                 If CDbl(CField(lAmp)) > gfreqParL(lIFC_Index - 1).sMCL Then
                                     GoTo SkipItem
                                 End If
@@ -821,7 +821,7 @@ Exit_Renamed:
                                     GoTo SkipItem
                                 End If
                             End If
-                        ElseIf lChannel = 0 Then
+                        ElseIf lChannel = LEFT_CHANNEL Then
                             ' multiple electrodes
                             For i = 0 To lLen
                                 If RefCField(lAmp) = refarray(i) Then
@@ -888,7 +888,7 @@ Exit_Renamed:
                                     CField(lAmp) = CDbl(CField(lAmp)) + lTargetAmp0
                                 End If
                             End If
-                            If lChannel = 0 Then
+                            If lChannel = LEFT_CHANNEL Then
                                 If CDbl(CField(lAmp)) > gfreqParL(lIFC_Index - 1).sMCL Then
                                     GoTo SkipItem
                                 End If
@@ -903,7 +903,7 @@ Exit_Renamed:
                                     GoTo SkipItem
                                 End If
                             End If
-                        ElseIf lChannel = 0 Then
+                        ElseIf lChannel = LEFT_CHANNEL Then
                             ' multiple electrodes
                             For i = 0 To lLen
                                 If RefCField(lAmp) = refarray(i) Then
@@ -974,7 +974,7 @@ Exit_Renamed:
                                 ElseIf glExpType = 2 Then
                                     lTargetAmpInt = (lIFC_Index + lElectrodeIFC)
                                 End If
-                                If lChannel = 0 Then
+                                If lChannel = LEFT_CHANNEL Then
                                     If CDbl(CField(lAmp)) > gfreqParL(lIFC_Index - 1).sMCL Then
                                         GoTo SkipItem
                                     End If
@@ -995,7 +995,7 @@ Exit_Renamed:
                             For i = 0 To lLen
                                 If CDbl(RefCField(lAmp)) = CDbl(refarray(i)) + lElectrodeIFC Then
                                     CField(lAmp) = CDbl(CField(lAmp)) + lTargetAmp0 + lCY_Temp
-                                    If lChannel = 0 Then
+                                    If lChannel = LEFT_CHANNEL Then
                                         If CDbl(CField(lAmp)) > gfreqParL(CInt(RefCField(lAmp)) - 1).sMCL Then
                                             GoTo SkipItem
                                         End If
@@ -1055,17 +1055,17 @@ Exit_Renamed:
                     frmMain.SetStatus("Loading stimulus A")
                     ' The stimulus file goes in the argument of the selected channel and the
                     ' silence file in the other, so only the chosen side is stimulated.
-                    If lChannel = 0 Then
+                    If lChannel = LEFT_CHANNEL Then
                         szResult = LoadStimulationFile(stWhichIsFirst, SILENCERIGHT)
                     End If
-                    If lChannel = 1 Then
+                    If lChannel = RIGHT_CHANNEL Then
                         szResult = LoadStimulationFile(SILENCELEFT, stWhichIsFirst)
                     End If
 
                     If Len(szResult) Then GoTo Exit_Error
 
-                    frmMain.SetOutputStatus(0, 3)
-                    frmMain.SetOutputStatus(1, 3)
+                    frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+                    frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                     If WaitHP(t0, glPreStimBreak) Then GoTo Canceled
                     frmExp.ShowStimScreen(0)
                     If WaitHP(t0, glPreStimVisu) Then GoTo Canceled
@@ -1081,18 +1081,18 @@ Exit_Renamed:
                     ' play second stimulus
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus B")
-                        If lChannel = 0 Then
+                        If lChannel = LEFT_CHANNEL Then
                             szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
                         End If
-                        If lChannel = 1 Then
+                        If lChannel = RIGHT_CHANNEL Then
                             szResult = LoadStimulationFile(SILENCELEFT, stmstim)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus B ***")
-                        If lChannel = 0 Then
+                        If lChannel = LEFT_CHANNEL Then
                             szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
                         End If
-                        If lChannel = 1 Then
+                        If lChannel = RIGHT_CHANNEL Then
                             szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
                         End If
                     End If
@@ -1104,8 +1104,8 @@ Exit_Renamed:
                         If WaitHP(t0, glPostStimVisu) Then GoTo Canceled
                         frmExp.ShowStimScreen(256)
                     End If
-                    frmMain.SetOutputStatus(0, 3)
-                    frmMain.SetOutputStatus(1, 3)
+                    frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+                    frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                     If WaitHP(t0, glInterStimBreak) Then GoTo Canceled
                     frmExp.ShowStimScreen(1)
                     If WaitHP(t0, glPreStimVisu) Then GoTo Canceled
@@ -1122,18 +1122,18 @@ Exit_Renamed:
                     End If
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus C ***")
-                        If lChannel = 0 Then
+                        If lChannel = LEFT_CHANNEL Then
                             szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
                         End If
-                        If lChannel = 1 Then
+                        If lChannel = RIGHT_CHANNEL Then
                             szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus C")
-                        If lChannel = 0 Then
+                        If lChannel = LEFT_CHANNEL Then
                             szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
                         End If
-                        If lChannel = 1 Then
+                        If lChannel = RIGHT_CHANNEL Then
                             szResult = LoadStimulationFile(SILENCELEFT, stmstim)
                         End If
                     End If
@@ -1142,8 +1142,8 @@ Exit_Renamed:
                         If WaitHP(t0, glPostStimVisu) Then GoTo Canceled
                         frmExp.ShowStimScreen(256)
                     End If
-                    frmMain.SetOutputStatus(0, 3)
-                    frmMain.SetOutputStatus(1, 3)
+                    frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
+                    frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                     If WaitHP(t0, glInterStimBreak) Then GoTo Canceled
                     frmExp.ShowStimScreen(2)
                     If WaitHP(t0, glPreStimVisu) Then GoTo Canceled
@@ -1606,7 +1606,7 @@ Exit_Error: 'exit if error occured
 
             ' THR and MCL come from the first reference electrode on the item's channel. Electrode
             ' numbers start at 1, hence lNRef - 1.
-            If lChannel = 0 Then
+            If lChannel = LEFT_CHANNEL Then
                 FWintern.ItemList.Item(lRowTyp, "El THR") = TStr(gfreqParL(lNRef - 1).sTHR)
                 FWintern.ItemList.Item(lRowTyp, "El MCL") = TStr(gfreqParL(lNRef - 1).sMCL)
             Else
