@@ -675,13 +675,10 @@ Exit_Renamed:
         Dim lOK_Counter As Integer
         Dim lElecRefIFC As Integer
         Dim i As Integer
-        ' file names and results of the three stimuli
-        Dim stWhichIsFirst As String
-        Dim stmstim As String
-        Dim stmstim2 As String
-        Dim stmstim3 As String
-        Dim stmstim4 As String
-        Dim stmstim5 As String
+        ' file names of the three stimuli
+        Dim szFirstRefFileName As String
+        Dim szSecondRefFileName As String
+        Dim szTargetFileName As String
         ' turnarounds going down
         Dim arr(MAXUPDOWN) As Integer
         ' turnarounds going up
@@ -855,8 +852,8 @@ Exit_Renamed:
                         End If
                     Next lAmp
                     ' generate first stimulus file
-                    stWhichIsFirst = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
-                    stmstim2 = CreateMultStimulus(RefCField, lChannel, CField, stWhichIsFirst)
+                    szFirstRefFileName = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
+                    CreateMultStimulus(RefCField, lChannel, CField, szFirstRefFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
                         CField(lAmp) = CDbl(CField(lAmp)) - lOK
@@ -936,8 +933,8 @@ Exit_Renamed:
                             Next i
                         End If
                     Next lAmp
-                    stmstim = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
-                    stmstim3 = CreateMultStimulus(RefCField, lChannel, CField, stmstim)
+                    szSecondRefFileName = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
+                    CreateMultStimulus(RefCField, lChannel, CField, szSecondRefFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
                         CField(lAmp) = CDbl(CField(lAmp)) - lOK
@@ -1025,8 +1022,8 @@ Exit_Renamed:
                             Next i
                         End If
                     Next lAmp
-                    stmstim4 = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
-                    stmstim5 = CreateMultStimulus(RefCField, lChannel, CField, stmstim4)
+                    szTargetFileName = CreateMultStimFileName(RefCField, lChannel, CField, glStimLength)
+                    CreateMultStimulus(RefCField, lChannel, CField, szTargetFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
                         CField(lAmp) = CDbl(CField(lAmp)) - lOK
@@ -1047,7 +1044,7 @@ Exit_Renamed:
                     ' randomly select the interval of the target stimulus
                     lC2 = Int(2 * Rnd())
                     ' lC2 places the target: for 0 it plays as C, for 1 as B. Interval A
-                    ' always plays the reference from stWhichIsFirst. lC1, the limit passed to
+                    ' always plays the reference from szFirstRefFileName. lC1, the limit passed to
                     ' WaitForReady, is stimulus length plus offset over 1000, times ten; 300 with
                     ' offset 0 gives 3000.
                     lC1 = (((glStimLength * 1000) + glOffsetL) / 1000) * 10
@@ -1056,10 +1053,10 @@ Exit_Renamed:
                     ' The stimulus file goes in the argument of the selected channel and the
                     ' silence file in the other, so only the chosen side is stimulated.
                     If lChannel = LEFT_CHANNEL Then
-                        szResult = LoadStimulationFile(stWhichIsFirst, SILENCERIGHT)
+                        szResult = LoadStimulationFile(szFirstRefFileName, SILENCERIGHT)
                     End If
                     If lChannel = RIGHT_CHANNEL Then
-                        szResult = LoadStimulationFile(SILENCELEFT, stWhichIsFirst)
+                        szResult = LoadStimulationFile(SILENCELEFT, szFirstRefFileName)
                     End If
 
                     If Len(szResult) Then GoTo Exit_Error
@@ -1082,18 +1079,18 @@ Exit_Renamed:
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus B")
                         If lChannel = LEFT_CHANNEL Then
-                            szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
+                            szResult = LoadStimulationFile(szSecondRefFileName, SILENCERIGHT)
                         End If
                         If lChannel = RIGHT_CHANNEL Then
-                            szResult = LoadStimulationFile(SILENCELEFT, stmstim)
+                            szResult = LoadStimulationFile(SILENCELEFT, szSecondRefFileName)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus B ***")
                         If lChannel = LEFT_CHANNEL Then
-                            szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
+                            szResult = LoadStimulationFile(szTargetFileName, SILENCERIGHT)
                         End If
                         If lChannel = RIGHT_CHANNEL Then
-                            szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
+                            szResult = LoadStimulationFile(SILENCELEFT, szTargetFileName)
                         End If
                     End If
                     If Len(szResult) Then GoTo Exit_Error
@@ -1123,18 +1120,18 @@ Exit_Renamed:
                     If lC2 = 0 Then
                         frmMain.SetStatus("Loading stimulus C ***")
                         If lChannel = LEFT_CHANNEL Then
-                            szResult = LoadStimulationFile(stmstim4, SILENCERIGHT)
+                            szResult = LoadStimulationFile(szTargetFileName, SILENCERIGHT)
                         End If
                         If lChannel = RIGHT_CHANNEL Then
-                            szResult = LoadStimulationFile(SILENCELEFT, stmstim4)
+                            szResult = LoadStimulationFile(SILENCELEFT, szTargetFileName)
                         End If
                     Else
                         frmMain.SetStatus("Loading stimulus C")
                         If lChannel = LEFT_CHANNEL Then
-                            szResult = LoadStimulationFile(stmstim, SILENCERIGHT)
+                            szResult = LoadStimulationFile(szSecondRefFileName, SILENCERIGHT)
                         End If
                         If lChannel = RIGHT_CHANNEL Then
-                            szResult = LoadStimulationFile(SILENCELEFT, stmstim)
+                            szResult = LoadStimulationFile(SILENCELEFT, szSecondRefFileName)
                         End If
                     End If
                     If Len(szResult) Then GoTo Exit_Error
