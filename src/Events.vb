@@ -665,14 +665,14 @@ Exit_Renamed:
         Dim szResult_Adapt As String
         Dim lTargetAmpInt As Integer
         ' level roving in cu
-        Dim lRozdil As Integer
+        Dim lRoving As Integer
         Dim lMethod As Integer
         Dim lLen As Integer
         ' random roving offset
-        Dim lOK As Integer
+        Dim lRovingOffset As Integer
         ' previous answer of the subject (0 = correct, 1 = wrong)
         Dim lOK_prev As Integer
-        Dim lOK_Counter As Integer
+        Dim lNTrials As Integer
         Dim lElecRefIFC As Integer
         Dim i As Integer
         ' file names of the three stimuli
@@ -680,7 +680,7 @@ Exit_Renamed:
         Dim szSecondRefFileName As String
         Dim szTargetFileName As String
         ' turnarounds going down
-        Dim arr(MAXUPDOWN) As Integer
+        Dim lTurnaround_Down_Arr(MAXUPDOWN) As Integer
         ' turnarounds going up
         Dim lTurnaround_Up_Arr(MAXUPDOWN) As Integer
 
@@ -712,7 +712,7 @@ Exit_Renamed:
                 lLen = UBound(Split(.Item(.ItemIndex, "N Ref"), " "))
                 lChannel = .Item(.ItemIndex, "Channel")
                 lDirection = .Item(.ItemIndex, "Direction")
-                lRozdil = .Item(.ItemIndex, "Roving")
+                lRoving = .Item(.ItemIndex, "Roving")
                 If lLen = 0 Then
                     lIFC_Index = .Item(.ItemIndex, "N Ref")
                     lIFC_Num = .Item(.ItemIndex, "N Ref")
@@ -768,8 +768,8 @@ Exit_Renamed:
                 ' reference electrodes themselves; only lCY_Temp adapts for these types.
                 If glExpType = 0 Or glExpType = 1 Then lElectrodeIFC = 0
                 lCY_Temp = 0
-                lOK = 0
-                lOK_Counter = 0
+                lRovingOffset = 0
+                lNTrials = 0
                 szResult_Turnarounds = ""
                 szResult_Adapt = ""
                 ' Results are cleared first so an item abandoned at SkipItem shows no mean or
@@ -779,12 +779,12 @@ Exit_Renamed:
                 ' staircase loop - one trial per pass
                 Do
                     ' Roving draws a fresh offset for each interval, rounded to a whole number
-                    ' between -lRozdil and +lRozdil (for example -2 to 2 for a roving of 2). This
+                    ' between -lRoving and +lRoving (for example -2 to 2 for a roving of 2). This
                     ' way loudness alone does not point to the target. With roving 0 no new offset
                     ' is drawn.
                     WaitHP(t0, 0)
                     ' random roving amplitude
-                    If lRozdil > 0 Then lOK = CInt(2 * lRozdil * Rnd() - lRozdil)
+                    If lRoving > 0 Then lRovingOffset = CInt(2 * lRoving * Rnd() - lRoving)
                     '*****************
                     ' 1. stimulus: reference
                     '*****************
@@ -794,7 +794,7 @@ Exit_Renamed:
                         ' carry over. Only reference electrodes get lRefAmp0 added. A checked
                         ' value above the MCL or below 1 abandons the item at SkipItem, with Ave
                         ' and StDev left empty.
-                        CField(lAmp) = CDbl(EOCField(lAmp)) + lOK
+                        CField(lAmp) = CDbl(EOCField(lAmp)) + lRovingOffset
                         If lLen = 0 Then
                             ' single IFC electrode
                             If CDbl(RefCField(lAmp)) = lIFC_Num Then
@@ -856,7 +856,7 @@ Exit_Renamed:
                     CreateMultStimulus(RefCField, lChannel, CField, szFirstRefFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
-                        CField(lAmp) = CDbl(CField(lAmp)) - lOK
+                        CField(lAmp) = CDbl(CField(lAmp)) - lRovingOffset
                         If lLen = 0 Then
                             ' single IFC electrode
                             If CDbl(RefCField(lAmp)) = lIFC_Num Then
@@ -871,12 +871,12 @@ Exit_Renamed:
                             Next i
                         End If
                     Next lAmp
-                    If lRozdil > 0 Then lOK = CInt(2 * lRozdil * Rnd() - lRozdil)
+                    If lRoving > 0 Then lRovingOffset = CInt(2 * lRoving * Rnd() - lRoving)
                     '*****************
                     ' 2. stimulus: reference
                     '*****************
                     For lAmp = 0 To UBound(CField)
-                        CField(lAmp) = CDbl(EOCField(lAmp)) + lOK
+                        CField(lAmp) = CDbl(EOCField(lAmp)) + lRovingOffset
                         If lLen = 0 Then
                             ' single IFC electrode
                             If CDbl(RefCField(lAmp)) = lIFC_Num Then
@@ -937,7 +937,7 @@ Exit_Renamed:
                     CreateMultStimulus(RefCField, lChannel, CField, szSecondRefFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
-                        CField(lAmp) = CDbl(CField(lAmp)) - lOK
+                        CField(lAmp) = CDbl(CField(lAmp)) - lRovingOffset
                         If lLen = 0 Then
                             ' single IFC electrode
                             If CDbl(RefCField(lAmp)) = lIFC_Num Then
@@ -956,9 +956,9 @@ Exit_Renamed:
                     '********************************************************************
                     ' 3. stimulus: target electrode with adapted amplitude
                     '********************************************************************
-                    If lRozdil > 0 Then lOK = CInt(2 * lRozdil * Rnd() - lRozdil)
+                    If lRoving > 0 Then lRovingOffset = CInt(2 * lRoving * Rnd() - lRoving)
                     For lAmp = 0 To UBound(CField)
-                        CField(lAmp) = CDbl(EOCField(lAmp)) + lOK
+                        CField(lAmp) = CDbl(EOCField(lAmp)) + lRovingOffset
                         If lLen = 0 Then
                             ' single IFC electrode
                             If CDbl(RefCField(lAmp)) = (lIFC_Index + lElectrodeIFC) Then
@@ -967,7 +967,7 @@ Exit_Renamed:
                                 ' and Exp Vec follow the adaptive level only. For frequency
                                 ' discrimination the target electrode number is recorded instead.
                                 If (glExpType = 0 Or glExpType = 1) Then
-                                    lTargetAmpInt = CInt(CField(lAmp)) - lOK
+                                    lTargetAmpInt = CInt(CField(lAmp)) - lRovingOffset
                                 ElseIf glExpType = 2 Then
                                     lTargetAmpInt = (lIFC_Index + lElectrodeIFC)
                                 End If
@@ -1013,7 +1013,7 @@ Exit_Renamed:
                                         ' shifted from the first of them (lNewRef) supplies the
                                         ' recorded value.
                                         If (glExpType = 0 Or glExpType = 1) Then
-                                            lTargetAmpInt = CInt(CField(lAmp)) - lOK
+                                            lTargetAmpInt = CInt(CField(lAmp)) - lRovingOffset
                                         ElseIf glExpType = 2 Then
                                             lTargetAmpInt = (lIFC_Index + lElectrodeIFC)
                                         End If
@@ -1026,7 +1026,7 @@ Exit_Renamed:
                     CreateMultStimulus(RefCField, lChannel, CField, szTargetFileName)
                     ' reset amplitudes
                     For lAmp = 0 To UBound(CField)
-                        CField(lAmp) = CDbl(CField(lAmp)) - lOK
+                        CField(lAmp) = CDbl(CField(lAmp)) - lRovingOffset
                         If lLen = 0 Then
                             ' single electrode
                             If CDbl(RefCField(lAmp)) = (lIFC_Index + lElectrodeIFC) Then
@@ -1164,10 +1164,10 @@ Exit_Renamed:
                     If gblnCancel Then GoTo Canceled
 
                     If lResponse = 258 Then GoTo Canceled
-                    ' lOK_Counter is the trial number shown in the B(...) and T(...) labels and in
+                    ' lNTrials is the trial number shown in the B(...) and T(...) labels and in
                     ' N Trials.
-                    lOK_Counter = lOK_Counter + 1
-                    .Item(.ItemIndex, "N Trials") = TStr(lOK_Counter)
+                    lNTrials = lNTrials + 1
+                    .Item(.ItemIndex, "N Trials") = TStr(lNTrials)
                     '*******************************
                     ' adaptation
                     '*******************************
@@ -1255,10 +1255,10 @@ Exit_Renamed:
                             ' B, T, starting with B. After an even glNturnarounds both arrays hold
                             ' N/2 entries, and the statistics pair them by index. Each array has
                             ' room for MAXUPDOWN + 1 = 21 entries.
-                            arr(lNDowns) = lTargetAmpInt
+                            lTurnaround_Down_Arr(lNDowns) = lTargetAmpInt
                             lNDowns = lNDowns + 1
                             ' record the turnaround
-                            szResult_Turnarounds = szResult_Turnarounds + "B(" + TStr(lOK_Counter) + ")=" + TStr(lTargetAmpInt) + " "
+                            szResult_Turnarounds = szResult_Turnarounds + "B(" + TStr(lNTrials) + ")=" + TStr(lTargetAmpInt) + " "
                             .Item(.ItemIndex, "Turnarounds") = szResult_Turnarounds
                             If glExpType = 0 Or glExpType = 1 Then
                                 If lDirection = 0 Then
@@ -1289,7 +1289,7 @@ Exit_Renamed:
                                 ' turnaround and set lOK_prev back to 0. One correct answer
                                 ' followed by a wrong one records nothing.
                                 lNUps = lNUps + 1
-                                szResult_Turnarounds = szResult_Turnarounds + "T(" + TStr(lOK_Counter) + ")=" + TStr(lTargetAmpInt) + " "
+                                szResult_Turnarounds = szResult_Turnarounds + "T(" + TStr(lNTrials) + ")=" + TStr(lTargetAmpInt) + " "
                                 .Item(.ItemIndex, "Turnarounds") = szResult_Turnarounds
                                 If glExpType = 0 Or glExpType = 1 Then
                                     If lDirection = 0 Then
@@ -1317,7 +1317,7 @@ Exit_Renamed:
                                 lTurnaround_Up_Arr(lNUps) = lTargetAmpInt
                                 lNUps = lNUps + 1
 
-                                szResult_Turnarounds = szResult_Turnarounds + "T(" + TStr(lOK_Counter) + ")=" + TStr(lTargetAmpInt) + " "
+                                szResult_Turnarounds = szResult_Turnarounds + "T(" + TStr(lNTrials) + ")=" + TStr(lTargetAmpInt) + " "
                                 .Item(.ItemIndex, "Turnarounds") = szResult_Turnarounds
                                 If glExpType = 0 Or glExpType = 1 Then
                                     If lDirection = 0 Then
@@ -1453,7 +1453,7 @@ Exit_Renamed:
                 ' reference level. For example, a down of 106 and an up of 102 against a reference
                 ' of 100 add 8.
                 For lC2 = 2 To CInt(glNturnarounds / 2) - 1
-                    sAve = sAve + arr(lC2) + lTurnaround_Up_Arr(lC2) - 2 * lElecRefIFC
+                    sAve = sAve + lTurnaround_Down_Arr(lC2) + lTurnaround_Up_Arr(lC2) - 2 * lElecRefIFC
                 Next
                 sAve = sAve / (glNturnarounds - 4)
                 .Item(.ItemIndex, "Ave") = TStr(Round(sAve, 1))
@@ -1461,7 +1461,7 @@ Exit_Renamed:
                 ' calculate standard deviation
                 sStdDev = 0
                 For lC2 = 2 To CInt(glNturnarounds / 2) - 1
-                    sStdDev = sStdDev + (arr(lC2) - sAve - lElecRefIFC) * (arr(lC2) - sAve - lElecRefIFC) + ((lTurnaround_Up_Arr(lC2) - sAve - lElecRefIFC) * (lTurnaround_Up_Arr(lC2) - sAve - lElecRefIFC))
+                    sStdDev = sStdDev + (lTurnaround_Down_Arr(lC2) - sAve - lElecRefIFC) * (lTurnaround_Down_Arr(lC2) - sAve - lElecRefIFC) + ((lTurnaround_Up_Arr(lC2) - sAve - lElecRefIFC) * (lTurnaround_Up_Arr(lC2) - sAve - lElecRefIFC))
                 Next
                 ' Sample deviation of the same values around sAve + lElecRefIFC, divided by N - 4
                 ' - 1, which is 11 for 16 turnarounds. glNturnarounds is expected to be above 4,
