@@ -606,21 +606,21 @@ Err:
             For i = 0 To .ItemCount - 1
                 .ItemIndex = i
                 szRet = OnStimulateSelected(i, lTO, szLeft, szRight)
-                If Len(szRet) > 0 Then GoTo Exit_Renamed
+                If Len(szRet) > 0 Then GoTo Exit_Sub
                 Application.DoEvents()
                 If gblnCancel Then
                     MsgBox("Stimulation cancelled")
-                    GoTo Exit_Renamed
+                    GoTo Exit_Sub
                 End If
                 frmMain.SetProgressbar((i / (.ItemCount - 1)) * 100)
                 frmMain.SetOutputStatus(LEFT_CHANNEL, 3)
                 frmMain.SetOutputStatus(RIGHT_CHANNEL, 3)
                 WaitHP(t0, 0)
-                If WaitHP(t0, glInterStimBreak) Then GoTo Exit_Renamed
+                If WaitHP(t0, glInterStimBreak) Then GoTo Exit_Sub
             Next i
             frmMain.SetStatus("All items stimulated.")
         End With
-Exit_Renamed:
+Exit_Sub:
     End Sub
 
     Public Function OnStartExperiment(ByRef lRow As Integer) As String
@@ -1571,9 +1571,9 @@ Exit_Error: 'exit if error occured
             If lLen = 0 Then
                 lNRef = FWintern.ItemList.Item(lRowTyp, "N Ref")
             Else
-                Dim rows() As String
-                rows = Split(FWintern.ItemList.Item(lRowTyp, "N Ref"), " ")
-                lNRef = rows(0)
+                Dim refarray() As String
+                refarray = Split(FWintern.ItemList.Item(lRowTyp, "N Ref"), " ")
+                lNRef = refarray(0)
             End If
 
             ' electrode order
