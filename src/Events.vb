@@ -199,7 +199,6 @@ Module Events
         Dim intlcv5 As Integer
         Dim intlcv6 As Integer
         szErr = ""
-        Dim CSVParser1 As New CSVParser
         ' Channel, direction, reference electrode and A Ref lists must each hold at least one
         ' value. The first empty one is reported, and no list is built.
         If Proc.GetUbound(gChannel) = -1 Then
@@ -348,8 +347,6 @@ NoList:
         Dim CField() As String
         Dim szResult As String
 
-        ' reference
-        Dim lNRef As Integer
         ' amplitude of the target electrode
         Dim lATarget As Integer
         ' amplitude of the reference electrode
@@ -358,7 +355,6 @@ NoList:
 
         Dim RefCField() As String
 
-        Dim szAmpstring As String ' string with amplitudes
         szResult = ""
         Dim refarray() As String
         Dim szRefFileName As String
@@ -373,7 +369,6 @@ NoList:
             lChannel = .Item(.ItemIndex, "Channel")
             If lElecIFC = 0 Then
                 lElecRefIFC = .Item(.ItemIndex, "N Ref")
-                lNRef = .Item(.ItemIndex, "N Ref")
             Else
                 refarray = Split(.Item(.ItemIndex, "N Ref"), " ")
             End If
@@ -383,8 +378,7 @@ NoList:
             RefCField = Split(gszElectrodeOrder, " ")
             ' ReadAmplitudes builds Amps in the order of gszElectrodeOrder, so CField(k) is the
             ' amplitude of electrode RefCField(k). Both must come from the same order string.
-            szAmpstring = .Item(.ItemIndex, "Amps")
-            CField = Split(szAmpstring, " ")
+            CField = Split(.Item(.ItemIndex, "Amps"), " ")
             '
             On Error GoTo ErrorHandler
             WaitHP(t0, 0)
@@ -1507,7 +1501,6 @@ Exit_Error: 'exit if error occured
         'Load electrode amplitudes from a result file
         Dim szRet As String
         Dim lC2 As Integer
-        Dim bCanceled As Boolean
         Dim asResults(,) As String
         Dim CField() As String
         Dim RefCField() As String
@@ -1553,7 +1546,6 @@ Exit_Error: 'exit if error occured
             szRet = "No items found in the result file."
             GoTo ErrorHandler
         End If
-        bCanceled = False
         szRet = ""
         Application.DoEvents()
 
